@@ -420,6 +420,7 @@ Public Class GridHeader
             Case VersionesGRNSoportadas.Surfer6ASCII
                 Dim sw As New StreamWriter(fs)
                 Me.WriteASCII(sw)
+                sw.Flush()
             Case Else
                 Throw New InvalidCastException("Writing of GridHeader has not been programmed for version " + version.ToString)
         End Select

@@ -101,7 +101,7 @@ Public Class ModTopo
             Input(FichTopo, SizeY)
             Input(FichTopo, Ny)
 
-            mvarCabeza = New GridHeader(Nx, Ny, Xmin, Ymin, SizeX, SizeY, 0.0, 0.0)
+            mvarCabeza = New GridHeader(Nx, Ny, Xmin, Xmin + Nx * SizeX, Ymin, Ymin + Ny * SizeY, 0.0, 0.0)
 
             Dim currentAltitudesGridFile As String
 
@@ -121,7 +121,7 @@ Public Class ModTopo
                 If IO.File.Exists(currentAltitudesGridFile) Then
                     Dim fs As New IO.FileStream(currentAltitudesGridFile, IO.FileMode.Open, IO.FileAccess.Read)
 
-                    Dim versions As VersionesGRNSoportadas
+                    Dim versions As VersionesGRNSoportadas = VersionesGRNSoportadas.Desconocida
                     Dim mallaHeader As GridHeader = Global.WELTEZO.FileTypes.GridHeader.Read(fs, versions)
                     fs.Close()
                     Dim result As ArrayList = CorrigeEncabezado(mallaHeader, currentAltitudesGridFile, versions)
@@ -323,7 +323,7 @@ Public Class ModTopo
                 objetos.Add("Error en la malla " & archivo & ": las mallas ASCII no pueden ser parte de un modTopo")
             Case Else
                 Dim tipoVersionImpuesto As VersionesGRNSoportadas = ModGRN.TipoToVersion(mvarTipo)
-                If tipoVersionImpuesto <> tipoVersionImpuesto Then objetos.Add("El tipo de variable indicada en el modTopo no es compatible con el tipo encontrado en la malla " & archivo)
+                If tipoVersionImpuesto <> version Then objetos.Add("El tipo de variable indicada en el modTopo no es compatible con el tipo encontrado en la malla " & archivo)
 
         End Select
         Return objetos
@@ -470,7 +470,7 @@ Public Class ModTopo
         Return valor
     End Function
 
-    Private Shared Function Interpola(ByVal Punto As Crisis.Geometry.PointType, ByVal Indices As System.Drawing.Point, ByVal gh As GridHeader, ByVal z1 As Double, ByVal z2 As Double, ByVal z3 As Double, ByVal z4 As Double) As Double
+    Friend Shared Function Interpola(ByVal Punto As Crisis.Geometry.PointType, ByVal Indices As System.Drawing.Point, ByVal gh As GridHeader, ByVal z1 As Double, ByVal z2 As Double, ByVal z3 As Double, ByVal z4 As Double) As Double
         'Esta Interpola en el caso del BTCUADRATIC
         Dim P1 As Crisis.Geometry.PointType = gh.GetCoordinates(Indices.X, Indices.Y)
         Dim X, Y As Double
@@ -498,6 +498,7 @@ Public Class ModTopo
         ' Grids are numbered row by row from the lower-left tile, starting at 1, with the general
         ' header's Nx per row. For example, Nx=3 puts column 2 of row 2 at grid 5. Int rounds
         ' down, so a point left of or below the mosaic gets a column or row of 0 or less.
+        If J < 1 Or J > mvarCabeza.Nx Then Return 0
         Return (I - 1) * mvarCabeza.Nx + J
 
     End Function
