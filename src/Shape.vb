@@ -1190,7 +1190,6 @@ Imports Crisis.Geometry
         Dim RecPoly As Integer
         Dim RecPtos As Integer
         Dim RecShp As Integer
-        Dim DBFRec As DBFRecord
         Dim Ptos As ObjectSubdivision
         Dim i As Integer
         Dim valor As Double
@@ -1208,8 +1207,8 @@ Imports Crisis.Geometry
             For RecPtos = 1 To Ptos.NumPoints
                 If accumulationPolygon.InsideShapeBounds(Ptos.Point(RecPtos).Posicion) Then
                     For RecPoly = 1 To accumulationPolygon.NumRecords
-                        DBFRec = Rect.SacaAtributo(Ptos.Point(RecPtos).Posicion)
-                        If Not DBFRec Is Nothing Then
+                        accumulationPolygon.LeeRecordSHP(RecPoly)
+                        If accumulationPolygon.RecordSHP.InsideShapePolygon(Ptos.Point(RecPtos).Posicion) Then
                             For i = 1 To nombreCampos.Count
                                 ' Each subdivided point carries its weight times the record's
                                 ' field value.
@@ -1422,6 +1421,7 @@ Imports Crisis.Geometry
                 errores.Add("No existe el campo " & trimmedName)
             End If
         Next
+        If nombreCampos.Count = 0 Then errores.Add("La lista de campos está vacía")
         If errores.Count > 0 Then
             Bajoporpoligono.Close()
             Return errores
@@ -1584,6 +1584,7 @@ Imports Crisis.Geometry
                     ' This is the mean of the previous count of values and the new one. With a
                     ' mean of 4 over 2 points and dato 7: (4 * 2 + 7) / 3 = 5.
                     valorfin = (valorac * Valores(Puntocito.X, Puntocito.Y) + dato) / (Valores(Puntocito.X, Puntocito.Y) + 1)
+                    MapaGRN.AddToPoint(Puntocito.X, Puntocito.Y, valorfin - valorac)
                     '
                     Valores(Puntocito.X, Puntocito.Y) += 1
             End Select
