@@ -105,6 +105,7 @@ Public Class ModGRN
                             Sub(i, j) mvarZ(i, j) = Double.Parse(valores.Dequeue))
                 Case Else
                     Dim br As BinaryReader = If(version = VersionesGRNSoportadas.JavaBin, New MotorolaBinaryReader(fs), New BinaryReader(fs))
+                    Dim tipo As Enumeraciones.TipoVariable = VersionToTipo(version)
                     If version = VersionesGRNSoportadas.Surfer7Bin Then
                         ' ReadSurfer7Binario leaves the stream at the end: walk the sections to DATA.
                         fs.Position = 0
@@ -113,9 +114,8 @@ Public Class ModGRN
                         Loop
                         br.ReadInt32() 'DATA size
                     Else
-                        mvarTipo = VersionToTipo(version)
+                        mvarTipo = tipo
                     End If
-                    Dim tipo As Enumeraciones.TipoVariable = VersionToTipo(version)
                     Recorre(EsApple(version), Sub(i, j) mvarZ(i, j) = LeeValor(br, tipo))
             End Select
         End Using
