@@ -47,11 +47,12 @@ Public Class ModTopo
         End Get
     End Property
     ''' <summary>
-    ''' Returns a list of error messages; an empty list means success. The initialised flag is
-    ''' cleared first, so a failed reload leaves the instance unusable.
+    ''' Returns a list of error messages; an empty list means success. The initialised flag and the
+    ''' tile cache are cleared first, so a failed reload leaves the instance unusable.
     ''' </summary>
     Public Function IniciaTopo(ByVal Arch As String) As ArrayList
         mvarInicializada = False
+        mvarCurrentGridNumber = 0
         Dim archivosDataFile As New ArrayList
         If Arch = "" Or LCase(Arch) = "empty" Then
             'if it doesn't have a file name it will never be initialized

@@ -1045,10 +1045,10 @@ Imports Crisis.Geometry
             Throw New IndexOutOfRangeException("El arreglo de indicadores no tiene el tamaño correcto")
         End If
 
-        ' On the first call, record 1 itself (not Indicador(1)) becomes the cached polygon.
+        ' On the first call, the record at position 1 (Indicador(1)) becomes the cached polygon.
         If Indice = 0 Then
             Indice = 1
-            LeeRecord(1)
+            LeeRecord(Indicador(1))
             ShpRecordPrevio.Iguala(RecordSHP)
             DBFRecPrevio.Iguala(RecordDBF)
         End If
@@ -1151,7 +1151,7 @@ Imports Crisis.Geometry
             End If
             ' Every output field is a float 15 wide with 5 decimals, named after the requested
             ' field.
-            campos(k) = New DBFFieldDescriptor(nombreCampos(k - 1).ToString, "F"c, 15, 5)
+            campos(k) = New DBFFieldDescriptor(trimmedName, "F"c, 15, 5)
         Next
         If errores.Count > 0 Then Return errores
 
@@ -1212,7 +1212,7 @@ Imports Crisis.Geometry
                             For i = 1 To nombreCampos.Count
                                 ' Each subdivided point carries its weight times the record's
                                 ' field value.
-                                valor = CDbl(Me.GetCurrentValueOfField(nombreCampos(i - 1).ToString, True)) * Ptos.Point(RecPtos).Peso
+                                valor = CDbl(Me.GetCurrentValueOfField(indices(i), True)) * Ptos.Point(RecPtos).Peso
                                 matrizListaNum(RecPoly, i) = CDbl(matrizListaNum(RecPoly, i) + valor)
                             Next
                             Exit For

@@ -39,6 +39,13 @@ Public Class ModTopoTests
         Return topo
     End Function
 
+    ' The mosaic, with tile 1 cached, loaded again from a list whose one tile is t2.grd at (10, 0).
+    Private Function SoloT2() As ModTopo
+        Dim topo As ModTopo = Mosaico()
+        Assert.Empty(topo.IniciaTopo(Lista("1, 6" & vbCrLf & "10, 0, 1, 10, 10, 1", "t2.grd")))
+        Return topo
+    End Function
+
     <Fact> Public Sub AltitudesComeFromEachTileAndNaNElsewhere()
         Dim topo As ModTopo = Mosaico()
         For Each m As TipoInterpolacion In {TipoInterpolacion.Closest, TipoInterpolacion.Bilinear, TipoInterpolacion.BiCuadratic}
@@ -54,6 +61,8 @@ Public Class ModTopoTests
                 Assert.Equal(Double.NaN, topo.SacaAltitudCargada(p, m))
             Next
         Next
+        Dim q As New PointType(13.3, 5.7, 0)
+        Assert.Equal(teselas(2).GetZValue(q, TipoInterpolacion.BiCuadratic), SoloT2().SacaAltitudCargada(q, TipoInterpolacion.BiCuadratic))
     End Sub
 
     <Fact> Public Sub SacaSubMallaTakesEachTilesValues()
@@ -65,6 +74,7 @@ Public Class ModTopoTests
                 Assert.Equal(teselas(If(p.x < 10, 1, 2)).GetZValue(p, TipoInterpolacion.BiCuadratic), malla.GetZ(i, j))
             Next
         Next
+        Assert.Equal(malla.GetZ(3, 2), SoloT2().SacaSubMalla(malla.MyGridHeader, TipoVariable.TipoReal).GetZ(3, 2))
     End Sub
 
     <Fact> Public Sub WrongListsReturnTheirMessages()

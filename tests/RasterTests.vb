@@ -78,7 +78,7 @@ Public Class RasterTests
         Dim d As String = MapaBILTests.Carpeta()
         Try
             Dim s As Shape = Abre("ras_datos"), acum As Shape = Abre("ras_acum")
-            Assert.Empty(s.AcumulaEnPoligono(New ArrayList From {"VAL"}, Path.Combine(d, "p"), acum))
+            Assert.Empty(s.AcumulaEnPoligono(New ArrayList From {" VAL "}, Path.Combine(d, "p"), acum))
             s.Close()
             acum.Close()
             Dim info As String = MapaBILTests.Corre("ogrinfo", "-al -q " & Path.Combine(d, "p_AC.shp"))

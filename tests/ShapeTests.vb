@@ -83,7 +83,9 @@ Public Class ShapeTests
         Assert.Equal("B", s.SacaAtributo(enB)(1))
         Assert.Null(s.SacaAtributo(hueco))
         Assert.Null(s.SacaAtributo(fuera))
-        Dim ind() As Integer = {0, 1, 2, 3}
+        ' Reversed order: the first call starts from Indicador(1), record 3.
+        Dim ind() As Integer = {0, 3, 2, 1}
+        Assert.Equal("C", s.SacaAtributoPoligonosOrdenados(New PointType(100.5, 0.5, 0), ind)(1))
         Assert.Equal("B", s.SacaAtributoPoligonosOrdenados(enB, ind)(1))
         Assert.Equal("A", s.SacaAtributoPoligonosOrdenados(dentro, ind)(1))
         Assert.Null(s.SacaAtributoPoligonosOrdenados(hueco, ind))
