@@ -235,19 +235,19 @@ Public Class GridHeader
 
         a = streamR.ReadLine
         line = a.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarXlo = Double.Parse(line(0))
-        mvarXhi = Double.Parse(line(1))
+        mvarXlo = Double.Parse(line(0), Globalization.CultureInfo.InvariantCulture)
+        mvarXhi = Double.Parse(line(1), Globalization.CultureInfo.InvariantCulture)
 
         a = streamR.ReadLine
         ' Only this line also splits on tabs.
         line = a.Split(New Char() {" "c, vbTab, ","c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarYlo = Double.Parse(line(0))
-        mvarYhi = Double.Parse(line(1))
+        mvarYlo = Double.Parse(line(0), Globalization.CultureInfo.InvariantCulture)
+        mvarYhi = Double.Parse(line(1), Globalization.CultureInfo.InvariantCulture)
 
         a = streamR.ReadLine
         line = a.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarZlo = Double.Parse(line(0))
-        mvarZhi = Double.Parse(line(1))
+        mvarZlo = Double.Parse(line(0), Globalization.CultureInfo.InvariantCulture)
+        mvarZhi = Double.Parse(line(1), Globalization.CultureInfo.InvariantCulture)
 
     End Sub
     Private Sub ReadColombia(ByVal fs As FileStream)
@@ -268,20 +268,20 @@ Public Class GridHeader
 
         a = streamR.ReadLine
         line = a.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarXlo = Double.Parse(line(1))
+        mvarXlo = Double.Parse(line(1), Globalization.CultureInfo.InvariantCulture)
 
         a = streamR.ReadLine
         line = a.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarYlo = Double.Parse(line(1))
+        mvarYlo = Double.Parse(line(1), Globalization.CultureInfo.InvariantCulture)
 
         a = streamR.ReadLine
         line = a.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         ' One spacing serves both axes.
-        Dx = Double.Parse(line(1))
+        Dx = Double.Parse(line(1), Globalization.CultureInfo.InvariantCulture)
 
         'Calculo los lados opuestos
-        mvarXhi = mvarXlo + mvarNx * Dx
-        mvarYhi = mvarYlo + mvarNy * Dx
+        mvarXhi = mvarXlo + (mvarNx - 1) * Dx
+        mvarYhi = mvarYlo + (mvarNy - 1) * Dx
 
         'Me salteo la linea siguiente que tiene texto inútil
         a = streamR.ReadLine
@@ -481,12 +481,12 @@ Public Class GridHeader
     End Sub
     Friend Sub WriteASCII(ByRef sr As StreamWriter)
         sr.WriteLine("DSAA")
-        ' Values use the current culture's ToString. Reading them back needs a decimal separator
-        ' other than a comma, because ReadSurfer6ASCII also splits on commas.
+        ' Values use the invariant culture's point, because ReadSurfer6ASCII also splits on commas.
+        Dim c As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
         sr.WriteLine(Me.Nx.ToString + "   " + Me.Ny.ToString)
-        sr.WriteLine(Me.Xlo.ToString + "   " + Me.Xhi.ToString)
-        sr.WriteLine(Me.Ylo.ToString + "   " + Me.Yhi.ToString)
-        sr.WriteLine(Me.Zlo.ToString + "   " + Me.Zhi.ToString)
+        sr.WriteLine(Me.Xlo.ToString(c) + "   " + Me.Xhi.ToString(c))
+        sr.WriteLine(Me.Ylo.ToString(c) + "   " + Me.Yhi.ToString(c))
+        sr.WriteLine(Me.Zlo.ToString(c) + "   " + Me.Zhi.ToString(c))
     End Sub
 #End Region
 
@@ -638,8 +638,9 @@ Public Class GridHeader
         Dim IndLR As DrawingPoint
 
         'Encuentro los indices Upper-Left y lower-right del bounding rectangle deseado
-        IndUL = SacaIndices(New PointType(BB.Xmin, BB.Ymin, 0.0), TipoInterpolacion.LowerBounds)
-        IndLR = SacaIndices(New PointType(BB.Xmax, BB.Ymax, 0.0), TipoInterpolacion.LowerBounds)
+        ' The node left-below each corner, as SacaIndices gives it but not clamped to the grid.
+        IndUL = New DrawingPoint(Int((BB.Xmin - Me.Xlo) / Me.Dx + 1), Int((BB.Ymin - Me.Ylo) / Me.Dy + 1))
+        IndLR = New DrawingPoint(Int((BB.Xmax - Me.Xlo) / Me.Dx + 1), Int((BB.Ymax - Me.Ylo) / Me.Dy + 1))
         IndLR.X += 1
         IndLR.Y += 1
 

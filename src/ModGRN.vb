@@ -102,7 +102,7 @@ Public Class ModGRN
                     Next
                     ' Surfer 6 ASCII rows go from Ylo; the cell-registered ASCII grid stores the top row first.
                     Recorre(version = VersionesGRNSoportadas.AsciiSoloXYZ_Colombia, _
-                            Sub(i, j) mvarZ(i, j) = Double.Parse(valores.Dequeue))
+                            Sub(i, j) mvarZ(i, j) = Double.Parse(valores.Dequeue, Globalization.CultureInfo.InvariantCulture))
                 Case Else
                     Dim br As BinaryReader = If(version = VersionesGRNSoportadas.JavaBin, New MotorolaBinaryReader(fs), New BinaryReader(fs))
                     Dim tipo As Enumeraciones.TipoVariable = VersionToTipo(version)
@@ -138,7 +138,7 @@ Public Class ModGRN
             mvarHeader.Write(fs, version)
             If version = VersionesGRNSoportadas.Surfer6ASCII Then
                 Dim sw As New StreamWriter(fs)
-                Recorre(False, Sub(i, j) sw.Write(mvarZ(i, j).ToString & If(i = Nx, vbCrLf, " ")))
+                Recorre(False, Sub(i, j) sw.Write(mvarZ(i, j).ToString(Globalization.CultureInfo.InvariantCulture) & If(i = Nx, vbCrLf, " ")))
                 sw.Flush()
             Else
                 Dim bw As BinaryWriter = If(version = VersionesGRNSoportadas.JavaBin, New MotorolaBinaryWriter(fs), New BinaryWriter(fs))

@@ -123,8 +123,12 @@ Public Class ModTopo
                     Dim fs As New IO.FileStream(currentAltitudesGridFile, IO.FileMode.Open, IO.FileAccess.Read)
 
                     Dim versions As VersionesGRNSoportadas = VersionesGRNSoportadas.Desconocida
-                    Dim mallaHeader As GridHeader = Global.WELTEZO.FileTypes.GridHeader.Read(fs, versions)
-                    fs.Close()
+                    Dim mallaHeader As GridHeader
+                    Try
+                        mallaHeader = Global.WELTEZO.FileTypes.GridHeader.Read(fs, versions)
+                    Finally
+                        fs.Close()
+                    End Try
                     Dim result As ArrayList = CorrigeEncabezado(mallaHeader, currentAltitudesGridFile, versions)
                     If result.Count = 0 Then
 
@@ -347,6 +351,7 @@ Public Class ModTopo
             fsh = New IO.FileStream(Archivo, IO.FileMode.Open, IO.FileAccess.Read)
             Dim version As VersionesGRNSoportadas
             Gh = Global.WELTEZO.FileTypes.GridHeader.Read(fsh, version)
+            fsh.Close()
             Select Case version
                 ' Only fixed-layout binary versions can be read by seeking; the others throw.
                 Case VersionesGRNSoportadas.Desconocida, VersionesGRNSoportadas.Surfer6ASCII, VersionesGRNSoportadas.Surfer7Binario, VersionesGRNSoportadas.Surfer7ASCII, VersionesGRNSoportadas.Ideal_con_Informacion

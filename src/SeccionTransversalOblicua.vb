@@ -43,8 +43,8 @@ Public Class SeccionTransversalOblicua
             Dim CasiCero As Double = (p1z - Cota) * (p2z - Cota)
             If CasiCero <= 0.0 Then
                 ' Linear fraction along the segment. Example: z values 100 and 110 with Cota 104
-                ' give Alpha 0.4.
-                Dim Alpha As Double = (Cota - p1z) / (p2z - p1z)
+                ' give Alpha 0.4. A level segment at Cota gives its first point.
+                Dim Alpha As Double = If(p2z = p1z, 0.0, (Cota - p1z) / (p2z - p1z))
                 Dim RetPoint As PointType = Lista(I0) + (Lista(I1) - Lista(I0)) * Alpha
                 Return RetPoint
             End If

@@ -173,7 +173,7 @@ Imports Crisis.Geometry
         ' Only .dbf and .shp are stripped, and any other name is taken as the base as given.
         Dim Ext As String = LCase(Path.GetExtension(Archivo))
         If Ext = ".dbf" Or Ext = ".shp" Then
-            BaseDBF = Path.GetDirectoryName(Archivo) + "\" + Path.GetFileNameWithoutExtension(Archivo)
+            BaseDBF = Path.Combine(Path.GetDirectoryName(Archivo), Path.GetFileNameWithoutExtension(Archivo))
         Else
             BaseDBF = Archivo
         End If
@@ -190,8 +190,8 @@ Imports Crisis.Geometry
         End If
 
         'Abre los archivos
-        fsSHP = New FileStream(ArchSHP, FileMode.Open, FileAccess.Read)
-        fsSHX = New FileStream(ArchSHX, FileMode.Open, FileAccess.Read)
+        fsSHP = New FileStream(ArchSHP, FileMode.Open, Modo)
+        fsSHX = New FileStream(ArchSHX, FileMode.Open, Modo)
         fsDBF = New FileStream(ArchDBF, FileMode.Open, Modo)
         '
         '   Leer encabezados
@@ -336,9 +336,9 @@ Imports Crisis.Geometry
         '
     End Sub
     Public Sub Close()
-        'Cierra los archivos. Si el OpenMode es OpenMode.Output
+        'Cierra los archivos. Si el OpenMode es OpenMode.Output u OpenMode.Append
         'Actualiza el estado de los archivos SHP, SHX, y DBF.
-        If OpenMode = OpenMode.Output Then
+        If OpenMode = OpenMode.Output Or OpenMode = OpenMode.Append Then
             Dim j As Integer
             ' 0x1A marks the end of the DBF data and 0x0D ends the field descriptor array.
             Dim EndOfFile As Byte = Convert.ToByte("1A", 16)
@@ -404,8 +404,8 @@ Imports Crisis.Geometry
         Dim OffsetSHP As Integer
         Dim OffsetSHX As Long
         '
-        '   Añade el registro al DBF
-        mvarCurrentRecord = mvarCurrentRecord + 1
+        '   Añade el registro al DBF, después del último
+        mvarCurrentRecord = NumRecords + 1
         Dim OffsetDBF As Long = OffsetRecordDBF(mvarCurrentRecord)
         fsDBF.Position = OffsetDBF
         WriteRecordDBF(DBFRec)
@@ -472,13 +472,14 @@ Imports Crisis.Geometry
         End If
 
         If Formato Is Nothing Then
-            ' LangDriver 87 or 89 selects UTF-8, and 89 is the default written by DBFHeader.
-            ' Any other driver value falls back to UTF-7.
+            ' LangDriver 87 or 89 selects Windows ANSI (1252), as WriteRecordDBF writes it, and 89
+            ' is the default written by DBFHeader. Any other driver value falls back to Latin-1,
+            ' one character a byte.
             Select Case Me.HeaderDBF.LangDriver
                 Case 87, 89
-                    br = New BinaryReader(fsDBF, System.Text.Encoding.UTF8)
+                    br = New BinaryReader(fsDBF, System.Text.Encoding.GetEncoding(1252))
                 Case Else
-                    br = New BinaryReader(fsDBF, System.Text.Encoding.UTF7)
+                    br = New BinaryReader(fsDBF, System.Text.Encoding.GetEncoding(28591))
             End Select
         Else
             br = New BinaryReader(fsDBF, Formato)
@@ -607,7 +608,7 @@ Imports Crisis.Geometry
     Public Function GetCurrentValueOfField(ByVal fieldName As String, Optional ByVal forceNumericResult As Boolean = False) As Object
         Dim index As Integer
         index = CInt(mvarIndex.Item(fieldName))
-        If index < 0 Or index > NumCampos Then
+        If index < 1 Or index > NumCampos Then
             Throw New IndexOutOfRangeException("Desde GetCurrentValueOfField; index= " & index)
         End If
         Dim PreRes As String
@@ -649,7 +650,7 @@ Imports Crisis.Geometry
     ''' </remarks>
     Public Function GetCurrentValueOfField(ByVal index As Integer, Optional ByVal forceNumericResult As Boolean = False) As Object
         ' Field positions are 1-based.
-        If index < 0 Or index > NumCampos Then
+        If index < 1 Or index > NumCampos Then
             Throw New IndexOutOfRangeException("Desde GetCurrentValueOfField; index= " & index)
         End If
         Dim PreRes As String
@@ -761,8 +762,8 @@ Imports Crisis.Geometry
                         FP = numPart
                         LP = numPart
                     Case Else
-                        FP = Nothing
-                        LP = Nothing
+                        FP = 1
+                        LP = 0
                 End Select
                 '   Tercer ciclo
                 ' Recorre las partes del objeto

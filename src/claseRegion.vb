@@ -94,6 +94,7 @@ Public Class claseRegion
                         Dim GraphicPath As New System.Drawing.Drawing2D.GraphicsPath
                         GraphicPath.AddPolygon(arrayPolys(jj))
                         Dim Reg As New Region(GraphicPath)
+                        GraphicPath.Dispose()
                         Dim recDBF As New DBFRecord(Nothing, 0)
                         recDBF.Iguala(shapecompleto.RecordDBF)
                         ' Regions and records are added in pairs, one per part, so the same index

@@ -33,36 +33,48 @@ Public Class ModGRNTests
 
     <Fact> Public Sub WriteToFileReadsBackInEveryFormatAndTipo()
         Dim f As String = Path.Combine(dir, "g.grd")
-        ' Zlo and Zhi become the range of the values.
-        Dim esperado As New GridHeader(4, 3, 10.0, 11.5, 20.0, 21.0, 11.0, 46.0)
-        For Each v As VersionesGRNSoportadas In {VersionesGRNSoportadas.Surfer6Binario, VersionesGRNSoportadas.Surfer6ASCII, _
-                VersionesGRNSoportadas.Surfer7Binario, VersionesGRNSoportadas.AppleBin, VersionesGRNSoportadas.JavaBin}
-            For Each t As TipoVariable In {TipoVariable.TipoReal, TipoVariable.TipoEntero, TipoVariable.TipoLargo, _
-                    TipoVariable.TipoSimple, TipoVariable.TipoByte, TipoVariable.TipoSingle}
-                Dim caso As String = v.ToString & " " & t.ToString
-                Dim g As ModGRN = Malla(t)
-                g.WriteToFile(f, v)
-                Dim r As New ModGRN(TipoVariable.TipoVacio)
-                r.ReadGRNFromFile(f, VersionesGRNSoportadas.Desconocida)
-                ' Apple and Java headers keep no Z range.
-                Dim conZ As Boolean = v < VersionesGRNSoportadas.AppleBin
-                Assert.True(esperado.IsEqualTo(r.MyGridHeader, conZ), caso)
-                Dim leida As VersionesGRNSoportadas = VersionesGRNSoportadas.Desconocida
-                Using fs As New FileStream(f, FileMode.Open, FileAccess.Read)
-                    Assert.True(esperado.IsEqualTo(GridHeader.Read(fs, leida), conZ), caso)
-                End Using
-                If v = VersionesGRNSoportadas.Surfer6Binario Then
-                    Assert.Equal(t, ModGRN.VersionToTipo(leida))
-                Else
-                    Assert.Equal(v, leida)
-                End If
-                For i As Integer = 1 To 4
-                    For j As Integer = 1 To 3
-                        Assert.True(g.GetZ(i, j) = r.GetZ(i, j), caso)
+        ' Under a culture whose decimal separator is a comma.
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        Try
+            ' Zlo and Zhi become the range of the values.
+            Dim esperado As New GridHeader(4, 3, 10.0, 11.5, 20.0, 21.0, 11.0, 46.0)
+            For Each v As VersionesGRNSoportadas In {VersionesGRNSoportadas.Surfer6Binario, VersionesGRNSoportadas.Surfer6ASCII, _
+                    VersionesGRNSoportadas.Surfer7Binario, VersionesGRNSoportadas.AppleBin, VersionesGRNSoportadas.JavaBin}
+                For Each t As TipoVariable In {TipoVariable.TipoReal, TipoVariable.TipoEntero, TipoVariable.TipoLargo, _
+                        TipoVariable.TipoSimple, TipoVariable.TipoByte, TipoVariable.TipoSingle}
+                    Dim caso As String = v.ToString & " " & t.ToString
+                    Dim g As ModGRN = Malla(t)
+                    g.WriteToFile(f, v)
+                    Dim r As New ModGRN(TipoVariable.TipoVacio)
+                    r.ReadGRNFromFile(f, VersionesGRNSoportadas.Desconocida)
+                    ' Apple and Java headers keep no Z range.
+                    Dim conZ As Boolean = v < VersionesGRNSoportadas.AppleBin
+                    Assert.True(esperado.IsEqualTo(r.MyGridHeader, conZ), caso)
+                    Dim leida As VersionesGRNSoportadas = VersionesGRNSoportadas.Desconocida
+                    Using fs As New FileStream(f, FileMode.Open, FileAccess.Read)
+                        Assert.True(esperado.IsEqualTo(GridHeader.Read(fs, leida), conZ), caso)
+                    End Using
+                    If v = VersionesGRNSoportadas.Surfer6Binario Then
+                        Assert.Equal(t, ModGRN.VersionToTipo(leida))
+                    Else
+                        Assert.Equal(v, leida)
+                    End If
+                    For i As Integer = 1 To 4
+                        For j As Integer = 1 To 3
+                            Assert.True(g.GetZ(i, j) = r.GetZ(i, j), caso)
+                        Next
                     Next
                 Next
             Next
-        Next
+            Dim a As New ModGRN(TipoVariable.TipoReal, 2, 2, 0.0, 0.5, 0.0, 0.5, 0.0, 0.0)
+            a.SetZValue(1, 1, 0.25)
+            a.WriteToFile(f, VersionesGRNSoportadas.Surfer6ASCII)
+            a.ReadGRNFromFile(f, VersionesGRNSoportadas.Desconocida)
+            Assert.Equal(New Double() {0.25, 0, 0.5}, New Double() {a.GetZ(1, 1), a.GetZ(2, 1), a.MyGridHeader.Xhi})
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
     End Sub
 
     <Fact> Public Sub Surfer6GrdIsReadByGdal()
@@ -88,11 +100,19 @@ Public Class ModGRNTests
     <Fact> Public Sub AaiGridReadsWithRowsInPlace()
         Dim g As New ModGRN(TipoVariable.TipoReal)
         g.ReadGRNFromFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "h2_rows.asc"), VersionesGRNSoportadas.Desconocida)
-        Assert.True(New GridHeader(3, 2, 95.0, 125.0, 195.0, 215.0, 0, 0).IsEqualTo(g.MyGridHeader, False))
+        Assert.True(New GridHeader(3, 2, 95.0, 115.0, 195.0, 205.0, 0, 0).IsEqualTo(g.MyGridHeader, False))
         For i As Integer = 1 To 3
             Assert.Equal(CDbl(i), g.GetZ(i, 1))
             Assert.Equal(i + 3.0, g.GetZ(i, 2))
         Next
+    End Sub
+
+    <Fact> Public Sub SubIntHeaderCutsTheBoxOrGivesNull()
+        ' 4 x 3 nodes from (10, 20), Dx = Dy = 0.5.
+        Dim gh As GridHeader = Malla(TipoVariable.TipoReal).MyGridHeader
+        Dim b As IBoundingBox = gh.SubIntHeader(New BoundingBox(10.6, 11.2, 20.1, 20.4))
+        Assert.Equal(New Integer() {2, 4, 1, 2}, New Integer() {b.Xmin, b.Xmax, b.Ymin, b.Ymax})
+        Assert.Same(IBoundingBox.Null, gh.SubIntHeader(New BoundingBox(13.0, 14.0, 20.0, 21.0)))
     End Sub
 
     <Fact> Public Sub GetZValueAgreesWithGetZValueFromBinary()

@@ -44,6 +44,13 @@ Public Class ShapeTests
         Assert.Equal(3.0, p.x)
         Assert.Equal(-4.0, p.y)
         s.Close()
+        ' A bare file name with its extension opens from the current folder.
+        Dim errores As ArrayList = Nothing
+        Dim previa As String = Directory.GetCurrentDirectory()
+        Directory.SetCurrentDirectory(Dir)
+        Shape.getShapeOpenedToRead("shp_pts.shp", errores).Close()
+        Directory.SetCurrentDirectory(previa)
+        Assert.Empty(errores)
     End Sub
 
     <Fact> Public Sub AreasDePoligonosYLongitudDePolilineas()
@@ -51,6 +58,8 @@ Public Class ShapeTests
         Assert.Equal(96.0, s.Area(1, 0), 9)
         Assert.Equal(-4.0, s.Area(1, 2), 9)
         Assert.Equal(100.0, s.Area(2, 0), 9)
+        ' Part 2 of every record: only record 1, with its hole, has one.
+        Assert.Equal(1, UBound(s.ConvertToPolygons(0, 2)))
         s.LeeRecordSHP(1)
         Assert.Equal(96.0, s.RecordSHP.Area, 9)
         Assert.InRange(s.Area(3, 0, True), 12364 * 0.99, 12364 * 1.01)
@@ -147,5 +156,41 @@ Public Class ShapeTests
         Assert.Equal(CByte(&H20), s.RecordDBF.DeletionFlag)
         Assert.False(s.ReplaceCurrentDBFRecord(r))
         s.Close()
+        ' Opened to read and write, AddRecord appends after the last record.
+        s = New Shape
+        Assert.True(s.OpenReadWrite(Path.Combine(Dir, "shp_polys")))
+        s.LeeRecord(1)
+        s.AddRecord(r, s.RecordSHP)
+        s.Close()
+        s = Abre("shp_polys")
+        Assert.Equal(4, s.NumRecords)
+        s.LeeRecord(3)
+        Assert.Equal("C", Trim(s.GetCurrentValueOfField("nombre")))
+        s.LeeRecord(4)
+        Assert.Equal("Z", Trim(s.GetCurrentValueOfField("nombre")))
+        Assert.Equal(96.0, s.Area(4, 0), 9)
+        s.Close()
+        Assert.Contains("Feature Count: 4", Ogr(Dir, "shp_polys"))
+    End Sub
+
+    <Fact> Public Sub TextoConAcentosYSignosVuelveIgual()
+        Dim s As Shape = Abre("shp_pts")
+        Dim c As New Shape
+        c.OpenCreate(Path.Combine(Dir, "copia", "acentos"), s.ShapeType, New ArrayList From {New DBFFieldDescriptor("nombre", "C"c, 10, 0)})
+        c.AddRecord(c.CreateDBFRecord(&H20, {Nothing, "Ñandú+1"}, 1), s.RecordSHP)
+        c.Close()
+        s.Close()
+        c = Abre(Path.Combine("copia", "acentos"))
+        Assert.Equal("Ñandú+1", Trim(c.GetCurrentValueOfField("nombre")))
+        c.Close()
+        Assert.Contains("nombre (String) = Ñandú+1", Ogr(Path.Combine(Dir, "copia"), "acentos"))
+        ' Another language driver byte (3, Windows ANSI) reads the same text.
+        Using fs As New FileStream(Path.Combine(Dir, "copia", "acentos.dbf"), FileMode.Open)
+            fs.Position = 29
+            fs.WriteByte(3)
+        End Using
+        c = Abre(Path.Combine("copia", "acentos"))
+        Assert.Equal("Ñandú+1", Trim(c.GetCurrentValueOfField("nombre")))
+        c.Close()
     End Sub
 End Class
