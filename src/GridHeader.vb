@@ -11,7 +11,7 @@ Imports DrawingPoint = System.Drawing.Point
 ''' <remarks>Esta clase define la grilla y los movimientos sobre ella,
 ''' pero no es una grilla de datos, por lo tanto no implementa un indizador
 ''' como se puede suponer. Para operaciones sobre los datos asociados con la 
-''' descripción que esta clase realiza, utilizar la clase GRNData</remarks>
+''' descripción que esta clase realiza, utilizar la clase ModGRN</remarks>
 <Serializable(), _
  CLSCompliant(True)> _
 Public Class GridHeader
@@ -382,12 +382,12 @@ Public Class GridHeader
     End Sub
     Private Sub ReadSurfer6Binario(ByVal fs As FileStream)
         Dim br As BinaryReader
-        Dim blah() As Byte
+        Dim tag() As Byte
 
         br = New BinaryReader(fs)
         ' The size is 4 tag bytes, two Int16 values, then six Doubles in lo/hi pairs, giving 4 + 2
         ' + 2 + 48 = 56 bytes.
-        blah = br.ReadBytes(4)  'DSBB
+        tag = br.ReadBytes(4)  'DSBB
         mvarNx = br.ReadInt16
         mvarNy = br.ReadInt16
         mvarXlo = br.ReadDouble()

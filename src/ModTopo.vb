@@ -53,15 +53,15 @@ Public Class ModTopo
     Public Function IniciaTopo(ByVal Arch As String) As ArrayList
         mvarInicializada = False
         mvarCurrentGridNumber = 0
-        Dim archivosDataFile As New ArrayList
+        Dim errores As New ArrayList
         If Arch = "" Or LCase(Arch) = "empty" Then
             'if it doesn't have a file name it will never be initialized
-            archivosDataFile.Add("Es necesario especificar un nombre de archivo para modTopo")
-            Return archivosDataFile
+            errores.Add("Es necesario especificar un nombre de archivo para modTopo")
+            Return errores
         End If
         If Not IO.File.Exists(Arch) Then
-            archivosDataFile.Add("No existe el archivo modTopo " & Arch)
-            Return archivosDataFile
+            errores.Add("No existe el archivo modTopo " & Arch)
+            Return errores
         End If
 
         ' Relative grid names in the list are resolved against the directory of the modTopo file.
@@ -82,8 +82,8 @@ Public Class ModTopo
                 Case Else
                     mvarTipo = Enumeraciones.TipoVariable.TipoVacio
                     FileClose(FichTopo)
-                    archivosDataFile.Add("No se reconoce el siguiente tipo de variable: " & TipoInt)
-                    Return archivosDataFile
+                    errores.Add("No se reconoce el siguiente tipo de variable: " & TipoInt)
+                    Return errores
             End Select
 
             ' Arrays are sized N so grids are addressed 1..N; index 0 stays unused.
@@ -122,21 +122,21 @@ Public Class ModTopo
                 If IO.File.Exists(currentAltitudesGridFile) Then
                     Dim fs As New IO.FileStream(currentAltitudesGridFile, IO.FileMode.Open, IO.FileAccess.Read)
 
-                    Dim versions As VersionesGRNSoportadas = VersionesGRNSoportadas.Desconocida
+                    Dim version As VersionesGRNSoportadas = VersionesGRNSoportadas.Desconocida
                     Dim mallaHeader As GridHeader
                     Try
-                        mallaHeader = Global.WELTEZO.FileTypes.GridHeader.Read(fs, versions)
+                        mallaHeader = Global.WELTEZO.FileTypes.GridHeader.Read(fs, version)
                     Finally
                         fs.Close()
                     End Try
-                    Dim result As ArrayList = CorrigeEncabezado(mallaHeader, currentAltitudesGridFile, versions)
+                    Dim result As ArrayList = CorrigeEncabezado(mallaHeader, currentAltitudesGridFile, version)
                     If result.Count = 0 Then
 
 
                         mvarMallas(nG) = New ModGRN(mvarTipo, mallaHeader)
                         mvarArchivos(nG) = currentAltitudesGridFile
 
-                        Select Case versions
+                        Select Case version
                             Case VersionesGRNSoportadas.Desconocida, VersionesGRNSoportadas.Surfer6ASCII, VersionesGRNSoportadas.Surfer7ASCII, VersionesGRNSoportadas.Surfer7Binario
                                 'Do nothing
                             Case Else
@@ -147,13 +147,13 @@ Public Class ModTopo
                                 ' four-byte values give header length + 20000. A mismatch only
                                 ' adds a message, but that message alone makes initialisation fail
                                 ' below.
-                                If size1 <> size2 Then archivosDataFile.Add("El archivo " & currentAltitudesGridFile & " no tiene el tamaño correcto")
+                                If size1 <> size2 Then errores.Add("El archivo " & currentAltitudesGridFile & " no tiene el tamaño correcto")
                         End Select
                         existeMalla = True
                         'Almacena el número de la primera malla que existe
                         If memorizedGrid = 0 Then memorizedGrid = nG
                     Else
-                        archivosDataFile.AddRange(result)
+                        errores.AddRange(result)
                     End If
                 Else
                     ' A missing grid file is tolerated. Its name stays blank, so lookups over that
@@ -163,22 +163,22 @@ Public Class ModTopo
             Next
             ' Any message fails the whole initialisation, even if other grids loaded. That
             ' includes a size mismatch or a rejected header in a single grid.
-            If existeMalla And archivosDataFile.Count = 0 Then
+            If existeMalla And errores.Count = 0 Then
                 ' Loading the first valid grid sets mvarCurrentGrid before the instance is marked
                 ' initialised.
                 CargaMalla(memorizedGrid)
                 mvarInicializada = True
-                Return archivosDataFile
+                Return errores
             Else
-                archivosDataFile.Add("No existe ningún archivo de malla de topografía en el archivo " & Arch)
-                Return archivosDataFile
+                errores.Add("No existe ningún archivo de malla de topografía en el archivo " & Arch)
+                Return errores
             End If
 
         Catch ex As Exception
             ' Exceptions come back as messages rather than being thrown, and the instance stays
             ' uninitialised.
-            archivosDataFile.Add(ex.Message)
-            Return archivosDataFile
+            errores.Add(ex.Message)
+            Return errores
         Finally
             FileClose(FichTopo)
         End Try
@@ -208,23 +208,23 @@ Public Class ModTopo
                 limitesComunes.IntersectWith(mvarMallas(iMalla).MyGridHeader.ToBoundingBox)
 
                 Dim IIMIN, JJMIN, IIMAX, JJMAX, I, J As Integer
-                Dim fluxRange As Crisis.Geometry.PointType
-                Dim iLowerRight As System.Drawing.Point
-                fluxRange = New PointType(limitesComunes.Xmin, limitesComunes.Ymin, 0)
-                iLowerRight = subGridHeader.SacaIndices(fluxRange, TipoInterpolacion.LowerBounds)
+                Dim lowerLeft As Crisis.Geometry.PointType
+                Dim iLowerLeft As System.Drawing.Point
+                lowerLeft = New PointType(limitesComunes.Xmin, limitesComunes.Ymin, 0)
+                iLowerLeft = subGridHeader.SacaIndices(lowerLeft, TipoInterpolacion.LowerBounds)
 
-                Dim fluxLimit As Crisis.Geometry.PointType
-                Dim iUpperLeft As System.Drawing.Point
-                fluxLimit = New PointType(limitesComunes.Xmax, limitesComunes.Ymax, 0)
-                iUpperLeft = subGridHeader.SacaIndices(fluxLimit, TipoInterpolacion.LowerBounds)
+                Dim upperRight As Crisis.Geometry.PointType
+                Dim iUpperRight As System.Drawing.Point
+                upperRight = New PointType(limitesComunes.Xmax, limitesComunes.Ymax, 0)
+                iUpperRight = subGridHeader.SacaIndices(upperRight, TipoInterpolacion.LowerBounds)
 
-                IIMIN = iLowerRight.X
+                IIMIN = iLowerLeft.X
                 ' The +1 takes the range one cell past the upper corner of the common box.
                 ' InsideGrid below drops points outside the current grid.
-                IIMAX = iUpperLeft.X + 1
+                IIMAX = iUpperRight.X + 1
                 'Las submallas crecen hacia arriba - izquierda
-                JJMIN = iLowerRight.Y
-                JJMAX = iUpperLeft.Y + 1
+                JJMIN = iLowerLeft.Y
+                JJMAX = iUpperRight.Y + 1
 
                 'Ahora hacemos los loops para sacar las Z
                 CargaMalla(iMalla)
@@ -313,25 +313,25 @@ Public Class ModTopo
     ''' grid.
     ''' </summary>
     Private Function CorrigeEncabezado(ByRef header As GridHeader, ByVal archivo As String, ByVal version As VersionesGRNSoportadas) As ArrayList
-        Dim objetos As New ArrayList
+        Dim errores As New ArrayList
         If header Is Nothing Then
-            objetos.Add("Error en la lectura del encabezado del archivo " & archivo)
-            Return objetos
+            errores.Add("Error en la lectura del encabezado del archivo " & archivo)
+            Return errores
         End If
 
         Select Case version
             Case VersionesGRNSoportadas.Desconocida
-                objetos.Add("Error en la malla " & archivo & ": versión modGRN desconocida")
+                errores.Add("Error en la malla " & archivo & ": versión modGRN desconocida")
             Case VersionesGRNSoportadas.Surfer7Binario
-                objetos.Add("Error en la malla " & archivo & ": las mallas Surfer7 binario no pueden ser parte de un modTopo")
+                errores.Add("Error en la malla " & archivo & ": las mallas Surfer7 binario no pueden ser parte de un modTopo")
             Case VersionesGRNSoportadas.Surfer6ASCII, VersionesGRNSoportadas.Surfer7ASCII
-                objetos.Add("Error en la malla " & archivo & ": las mallas ASCII no pueden ser parte de un modTopo")
+                errores.Add("Error en la malla " & archivo & ": las mallas ASCII no pueden ser parte de un modTopo")
             Case Else
                 Dim tipoVersionImpuesto As VersionesGRNSoportadas = ModGRN.TipoToVersion(mvarTipo)
-                If tipoVersionImpuesto <> version Then objetos.Add("El tipo de variable indicada en el modTopo no es compatible con el tipo encontrado en la malla " & archivo)
+                If tipoVersionImpuesto <> version Then errores.Add("El tipo de variable indicada en el modTopo no es compatible con el tipo encontrado en la malla " & archivo)
 
         End Select
-        Return objetos
+        Return errores
     End Function
     ''' <summary>
     ''' Opens the file on every call. When Gh is passed, Tipo is used exactly as given and sets the

@@ -1156,7 +1156,6 @@ Imports Crisis.Geometry
         Next
         If errores.Count > 0 Then Return errores
 
-        'Estatura...
         Dim Rect As New claseRegion
         Dim MisErrores As New ArrayList
         Rect = claseRegion.CreaDeShape(accumulationPolygon, 10000, "NOM_MUN", MisErrores)
@@ -1164,8 +1163,8 @@ Imports Crisis.Geometry
         If errores.Count > 0 Then Return errores
 
         'Senda...
-        Dim estatura As Double
-        Dim senda As Double
+        Dim est As Double
+        Dim sen As Double
         Dim MY As Double
         Dim mx As Double
         ' The 50 x 50 grid only sets the search radius. With a width of 4900 and an equal
@@ -1177,11 +1176,11 @@ Imports Crisis.Geometry
 
         MX = Me.Bounds.Xmin
         MY = Me.Bounds.Ymin
-        estatura = Me.Bounds.Xmax
-        senda = Me.Bounds.Ymax
+        est = Me.Bounds.Xmax
+        sen = Me.Bounds.Ymax
 
-        DX = (estatura - MX) / (nx - 1)
-        DY = (senda - MY) / (ny - 1)
+        DX = (est - MX) / (nx - 1)
+        DY = (sen - MY) / (ny - 1)
 
         ' The radius never goes below 0.005, even for a tiny or zero-size extent.
         Dim RadioBusqueda As Double = Math.Min(DX, DY) / 2 : If RadioBusqueda < 0.005 Then RadioBusqueda = 0.005

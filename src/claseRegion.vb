@@ -159,10 +159,10 @@ Public Class claseRegion
 
     End Function
     Sub InicializaRegiones()
-        Dim lala As Boolean
+        Dim contieneOrigen As Boolean
         For Each unaRegion As Region In mvarRegiones
             If unaRegion.IsVisible(0, 0) Then
-                lala = True
+                contieneOrigen = True
             End If
         Next
     End Sub
