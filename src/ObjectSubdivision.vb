@@ -12,8 +12,6 @@ Partial Public Class ObjectSubdivision
         'FUNCIÓN AUXILIAR PARA LA RUTINA TRIANGULACION
         Dim S As Double
         Dim SubTR(4) As Triangulo
-        Dim PMed As New PointType
-        Dim M As New PointType
         S = T.Area(True)
         Dim Lado As Double = System.Math.Sqrt(S)
         If Lado < MaxSize Then
@@ -34,8 +32,7 @@ Partial Public Class ObjectSubdivision
     ''' </summary>
     Private Sub DivLinNueva(ByRef P1 As PointType, ByVal P2 As PointType)
         'Subdivide a partir de P1
-        Dim M As New PointType
-        M = P1 + (P2 - P1) / 2
+        Dim M As PointType = P1 + (P2 - P1) / 2
         Dim D As Double = PointType.DistanceKm(P1, P2, 0)
         If D < MaxSize Then
             'Podemos añadir a la matriz
@@ -69,8 +66,6 @@ Partial Public Class ObjectSubdivision
         'debugging output information to the text file connected to Ifile
         'Ifile es fichero para volcados en caso de crash
         Dim Area As Double
-        Dim P As New Crisis.Geometry.PointType
-        Dim Nodo As New Crisis.Geometry.PointType
         Dim i As Integer
         Dim j As Integer
         Dim TR() As Triangulo

@@ -341,8 +341,8 @@ Imports Crisis.Geometry
         If OpenMode = OpenMode.Output Or OpenMode = OpenMode.Append Then
             Dim j As Integer
             ' 0x1A marks the end of the DBF data and 0x0D ends the field descriptor array.
-            Dim EndOfFile As Byte = Convert.ToByte("1A", 16)
-            Dim fd As Byte = Convert.ToByte("0D", 16)
+            Dim EndOfFile As Byte = &H1A
+            Dim fd As Byte = &HD
             Dim bw As New BinaryWriter(fsDBF)
             fsDBF.Position = 0
             HeaderDBF.Escribe(fsDBF)
@@ -400,7 +400,6 @@ Imports Crisis.Geometry
         End If
         '
         Dim ShapeIndexRecord As New SHPIndexRecord
-        Dim bw As New BinaryWriter(fsDBF)
         Dim OffsetSHP As Integer
         Dim OffsetSHX As Long
         '
@@ -494,10 +493,8 @@ Imports Crisis.Geometry
         Dim RecordLength As Integer
         RecordLength = HeaderDBF.RecordLength - 1
         Dim c(RecordLength - 1) As Char
-        Dim primerbyte As Byte
         Dim ult As Integer
         Dim cadena As String
-        Dim va As String
 
         ' Every DBF record starts with a one-byte deletion flag. The field data follows it,
         ' which is why one byte is subtracted from RecordLength.
@@ -512,10 +509,9 @@ Imports Crisis.Geometry
             ' Fields are cut by character count from the decoded string. When the string is
             ' shorter than the field layout expects, the field becomes a single space.
             If cadena.Length >= ult Then
-                va = cadena.Substring(initial, CInt(Campos(i).FieldLength))
                 ' Values are kept as raw strings with their padding. Trimming and numeric
                 ' conversion happen in GetCurrentValueOfField.
-                mvarRecordDBF.mvarValor(i) = CStr(cadena.Substring(initial, CInt(Campos(i).FieldLength)))
+                mvarRecordDBF.mvarValor(i) = cadena.Substring(initial, Campos(i).FieldLength)
             Else
                 mvarRecordDBF.mvarValor(i) = " "
             End If
@@ -803,7 +799,7 @@ Imports Crisis.Geometry
         'Regresa una cadena formateada para escribirse en el 
         'archivo de salida
         Dim DecimalPlace As String
-        Dim LL, Start, NChars As Integer
+        Dim LL, NChars As Integer
         Dim Blank As String = Space(CInt(Campos(NCampo).FieldLength))
         DecimalPlace = ""
         Dim tempStr As String
@@ -840,7 +836,6 @@ Imports Crisis.Geometry
         ' siguiente, y solo cortar por la derecha
         '
         NChars = Math.Min(Len(tempStr), CInt(Campos(NCampo).FieldLength))
-        Start = Math.Min(CInt(Campos(NCampo).FieldLength), CInt(Campos(NCampo).FieldLength - NChars + 1))
         Mid(Blank, 1, NChars) = tempStr
         Return Blank
     End Function
@@ -903,7 +898,7 @@ Imports Crisis.Geometry
         Dim xint As Double
         Dim X() As Double = New Double(0) {}
         Dim Y() As Double = New Double(0) {}
-        Dim P As New PointType
+        Dim P As PointType
         Tot_Intsec = 0
         ' Every record and part is read, so the current record ends at the last one.
         For i = 1 To Me.NumRecords
@@ -1156,10 +1151,7 @@ Imports Crisis.Geometry
         Next
         If errores.Count > 0 Then Return errores
 
-        Dim Rect As New claseRegion
-        Dim MisErrores As New ArrayList
-        Rect = claseRegion.CreaDeShape(accumulationPolygon, 10000, "NOM_MUN", MisErrores)
-        errores = MisErrores
+        claseRegion.CreaDeShape(accumulationPolygon, 10000, "NOM_MUN", errores)
         If errores.Count > 0 Then Return errores
 
         'Senda...
@@ -1213,7 +1205,7 @@ Imports Crisis.Geometry
                                 ' Each subdivided point carries its weight times the record's
                                 ' field value.
                                 valor = CDbl(Me.GetCurrentValueOfField(indices(i), True)) * Ptos.Point(RecPtos).Peso
-                                matrizListaNum(RecPoly, i) = CDbl(matrizListaNum(RecPoly, i) + valor)
+                                matrizListaNum(RecPoly, i) = matrizListaNum(RecPoly, i) + valor
                             Next
                             Exit For
                         End If
@@ -1347,7 +1339,7 @@ Imports Crisis.Geometry
                 point = ResultGRN(1).SacaIndices(PuntosSubdiv.Point(rp).Posicion, TipoInterpolacion.LowerBounds)
                 For reca = 1 To nglist
                     value = CDbl(Me.RecordDBF.Item(indices(reca))) * PuntosSubdiv.Point(rp).Peso
-                    nearValue = CDbl(ResultGRN(reca).GetZ(point.X, point.Y))
+                    nearValue = ResultGRN(reca).GetZ(point.X, point.Y)
                     ' Values are summed into the cell, so several points falling in one cell
                     ' add up.
                     ResultGRN(reca).SetZValue(point.X, point.Y, value + nearValue)
@@ -1464,14 +1456,11 @@ Imports Crisis.Geometry
         contador = 0
         For i3 = 1 To nx
             For j3 = 1 To ny
-                ptg = New PointType
                 ptg = ResultGRN(1).GetCoordinates(i3, j3)
                 ' InsideShape scans every record and SacaAtributo scans again, so each cell
                 ' costs two passes over the file.
                 If Bajoporpoligono.InsideShape(ptg) Then
-                    Dim rec As New DBFRecord(True, Bajoporpoligono.NumCampos)
-
-                    rec = Bajoporpoligono.SacaAtributo(ptg)
+                    Dim rec As DBFRecord = Bajoporpoligono.SacaAtributo(ptg)
                     For recc = 1 To nglist
                         z = CDbl(rec.Item(indices(recc)))
                         ResultGRN(recc).SetZValue(i3, j3, z)
@@ -1525,7 +1514,7 @@ Imports Crisis.Geometry
         Dim P As Crisis.Geometry.PointType
         Dim valorac As Single
         Dim valorfin As Single
-        Dim MX, ESTx, SENTy, MY, ESTxMalla, MYMalla As Double
+        Dim MX, ESTx, SENTy, MY As Double
         Dim dato As Single
 
         If Not ShapeType = TiposShape.Point Then Return Nothing
@@ -1558,8 +1547,6 @@ Imports Crisis.Geometry
         NX = CType((ESTx - MX) / Dx + 2, Integer)
         NY = CType((SENTy - MY) / DY + 2, Integer)
         'Actualiza los headers de los archivos de salida
-        ESTxMalla = MX + (NX - 1) * Dx
-        MYMalla = SENTy - (NY - 1) * DY
         '
         MapaGRN.LlenaHeaders("I", NY, NX, 32, _
                                     MX, SENTy, Dx, -DY)
@@ -1580,7 +1567,7 @@ Imports Crisis.Geometry
                 Case "SUMA"
                     MapaGRN.AddToPoint(Puntocito.X, Puntocito.Y, dato)
                 Case "PROMEDIO"
-                    valorac = CSng(MapaGRN.GetPoint(Puntocito.X, Puntocito.Y))
+                    valorac = MapaGRN.GetPoint(Puntocito.X, Puntocito.Y)
                     ' This is the mean of the previous count of values and the new one. With a
                     ' mean of 4 over 2 points and dato 7: (4 * 2 + 7) / 3 = 5.
                     valorfin = (valorac * Valores(Puntocito.X, Puntocito.Y) + dato) / (Valores(Puntocito.X, Puntocito.Y) + 1)
