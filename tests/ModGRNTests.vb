@@ -1,6 +1,6 @@
 Public Class ModGRNTests
     Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "h2grn_" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "grn_" & Guid.NewGuid.ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(dir)
@@ -99,7 +99,7 @@ Public Class ModGRNTests
 
     <Fact> Public Sub AaiGridReadsWithRowsInPlace()
         Dim g As New ModGRN(TipoVariable.TipoReal)
-        g.ReadGRNFromFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "h2_rows.asc"), VersionesGRNSoportadas.Desconocida)
+        g.ReadGRNFromFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "aai_rows.asc"), VersionesGRNSoportadas.Desconocida)
         Assert.True(New GridHeader(3, 2, 95.0, 115.0, 195.0, 205.0, 0, 0).IsEqualTo(g.MyGridHeader, False))
         For i As Integer = 1 To 3
             Assert.Equal(CDbl(i), g.GetZ(i, 1))

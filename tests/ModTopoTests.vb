@@ -1,6 +1,6 @@
 Public Class ModTopoTests
     Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "h2topo_" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "topo_" & Guid.NewGuid.ToString("N"))
     Private ReadOnly teselas(3) As ModGRN
 
     ' Tiles 1 to 3 of a 2 x 2 mosaic of 10 x 10 tiles from (0, 0), 6 x 6 nodes each; tile 4 is missing.
